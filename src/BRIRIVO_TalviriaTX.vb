@@ -23,8 +23,8 @@ Partial Module BRIRIVO_TalviriaTX
     Private Const instrumentsTable As String = "[Talviria Document Type Mapping.csv]"
     'Fields in INSTRUMENT table
     Private Const instrumentCodeField As String = "InstDesc"
-    Private Const subdivNameField As String = ""
-    Private Const subdivCodeField As String = ""
+    Private Const subdivNameField As String = "FIELD0003"
+    Private Const subdivCodeField As String = "FIELD0001"
     Private Const subdivDescField As String = ""
 
 

@@ -231,6 +231,13 @@ Public Class DocumentsValidator
         iPages = Pages
     End Sub
     Public Sub setPaid(ByVal Paid As Decimal, ByVal value As String, ByVal d As String, ByVal l As List(Of ConversionStorage.Domain.ConversionLog))
+        If Not IsNothing(Paid) Then
+            dPaid = Paid
+        ElseIf Not String.IsNullOrEmpty(value) Then
+            If IsNumeric(value) Then
+                dPaid = Val(value & "")
+            End If
+        End If
     End Sub
     ''' <summary>
     ''' Notes accumulate across calls. "A" then "B" gives "A" + NewLine + "B", and the first call
@@ -384,7 +391,7 @@ Public Class DocumentsValidator
         If ValueCheck = 1 Then
             ' CreatorID and LastModID are written as 1 here. Instrument, book, page and volume are
             ' not part of Document; they go through ValidateDocInstrument.
-            Return New ConversionStorage.Domain.Document With {.DocNum = sDocNumber, .DocDate = dtDocDate, .RecDateTime = dtRecordDateTime, .DeptID = iDeptID, .CustID = iCustID, .ReceivedFrom = sReceivedFrom, .ReturnTo = sReturnTo, .ReturnAddress1 = sReturnAdd1, .ReturnAddress2 = sReturnAdd2, .ReturnCity = sReturnCity, .ReturnState = sReturnState, .ReturnZip = sReturnZip, .DateReturned = dtDateReturned, .Pages = iPages, .Notes = sNotes, .Consideration = dConsideration, .UCCDesc = sUCCDesc, .ReleasedBy = sReleasedBy, .FileNumber = sFileNumber, .TitleNumber = sTitleNumber, .DateCreated = dtCreateDateTime, .CreatorID = 1, .LastModID = 1, .DateModified = dtLastModDateTime}
+            Return New ConversionStorage.Domain.Document With {.DocNum = sDocNumber, .DocDate = dtDocDate, .RecDateTime = dtRecordDateTime, .DeptID = iDeptID, .CustID = iCustID, .ReceivedFrom = sReceivedFrom, .ReturnTo = sReturnTo, .ReturnAddress1 = sReturnAdd1, .ReturnAddress2 = sReturnAdd2, .ReturnCity = sReturnCity, .ReturnState = sReturnState, .ReturnZip = sReturnZip, .DateReturned = dtDateReturned, .Pages = iPages, .Paid = dPaid, .Notes = sNotes, .Consideration = dConsideration, .UCCDesc = sUCCDesc, .ReleasedBy = sReleasedBy, .FileNumber = sFileNumber, .TitleNumber = sTitleNumber, .DateCreated = dtCreateDateTime, .CreatorID = 1, .LastModID = 1, .DateModified = dtLastModDateTime}
 
         Else
             Return Nothing
