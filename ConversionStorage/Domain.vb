@@ -89,10 +89,10 @@ Namespace Domain
         Public Property ReleasedBy As String
         Public Property FileNumber As String
         Public Property TitleNumber As String
-        Public Property DateCreated As Date
+        Public Property DateCreated As Date?
         Public Property CreatorID As Integer
         Public Property LastModID As Integer
-        Public Property DateModified As Date
+        Public Property DateModified As Date?
     End Class
 
     Public Class DocumentInstrument
