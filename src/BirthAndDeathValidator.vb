@@ -1,7 +1,6 @@
 ''' <summary>
 ''' Builds one birth or death record. Text over its length is truncated, and logged with the
-''' template's DocNumber and ConversionSection when logMessage is True. An SSN over 11 characters
-''' throws.
+''' template's DocNumber when logMessage is True. An SSN over 11 characters throws.
 ''' </summary>
 Public Class BirthAndDeathValidator
     Private iDocID As Integer = 0
@@ -78,11 +77,7 @@ Public Class BirthAndDeathValidator
     End Sub
 
     Private Function Truncate(ByVal value As String, ByVal maxLength As Integer, ByVal field As String, ByVal logMessage As Boolean, ByVal l As List(Of ConversionStorage.Domain.ConversionLog), ByVal lt As ConversionStorage.Domain.ConversionLog) As String
-        If value.Length <= maxLength Then Return value
-        If logMessage Then
-            l.Add(New ConversionStorage.Domain.ConversionLog With {.DocNumber = lt.DocNumber, .DocID = 0, .OriginalValue = value, .NewValue = value.Substring(0, maxLength), .Exception = "", .InnerException = "", .Comment = "Truncating " & field, .ConversionSection = lt.ConversionSection, .Type = GlobalMethods.EventType.Truncation.ToString})
-        End If
-        Return value.Substring(0, maxLength)
+        Return GlobalMethods.ProcessTextString(value, maxLength, lt.DocNumber, field, If(logMessage, l, New List(Of ConversionStorage.Domain.ConversionLog)), GlobalMethods.ConversionSections.BirthAndDeath)
     End Function
 
     Public Sub setGender(ByVal Gender As String)

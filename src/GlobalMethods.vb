@@ -94,12 +94,12 @@ Public Module GlobalMethods
     End Sub
 
     ''' <summary>
-    ''' Over maxLength, the first maxLength characters are kept and a Truncation entry records both
-    ''' values, as DocumentsValidator.setBook does.
+    ''' Over maxLength, the first maxLength characters are kept and a Truncation entry of section records
+    ''' both values, as DocumentsValidator.setBook does.
     ''' </summary>
-    Public Function ProcessTextString(ByVal value As String, ByVal maxLength As Integer, ByVal docNumber As String, ByVal fieldName As String, ByVal logs As List(Of ConversionStorage.Domain.ConversionLog)) As String
+    Public Function ProcessTextString(ByVal value As String, ByVal maxLength As Integer, ByVal docNumber As String, ByVal fieldName As String, ByVal logs As List(Of ConversionStorage.Domain.ConversionLog), Optional ByVal section As ConversionSections = ConversionSections.Documents) As String
         If value.Length <= maxLength Then Return value
-        logs.Add(New ConversionStorage.Domain.ConversionLog With {.DocNumber = docNumber, .DocID = 0, .OriginalValue = value, .NewValue = value.Substring(0, maxLength), .Exception = "", .InnerException = "", .Comment = "Truncating " & fieldName, .ConversionSection = ConversionSections.Documents.ToString, .Type = EventType.Truncation.ToString})
+        logs.Add(New ConversionStorage.Domain.ConversionLog With {.DocNumber = docNumber, .DocID = 0, .OriginalValue = value, .NewValue = value.Substring(0, maxLength), .Exception = "", .InnerException = "", .Comment = "Truncating " & fieldName, .ConversionSection = section.ToString, .Type = EventType.Truncation.ToString})
         Return value.Substring(0, maxLength)
     End Function
 

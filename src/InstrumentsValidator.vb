@@ -5,12 +5,7 @@ Public Class InstrumentsValidator
     Private sName As String = String.Empty
 
     Public Sub setInstrumentName(ByVal Name As String, ByVal l As List(Of ConversionStorage.Domain.ConversionLog))
-        If Name.Length > 50 Then
-            sName = Name.Substring(0, 50)
-            l.Add(New ConversionStorage.Domain.ConversionLog With {.DocNumber = String.Empty, .DocID = 0, .OriginalValue = Name, .NewValue = sName, .Exception = "", .InnerException = "", .Comment = "Truncating Instrument Name", .ConversionSection = GlobalMethods.ConversionSections.Instruments.ToString, .Type = GlobalMethods.EventType.Truncation.ToString})
-        Else
-            sName = Name
-        End If
+        sName = GlobalMethods.ProcessTextString(Name, 50, String.Empty, "Instrument Name", l, GlobalMethods.ConversionSections.Instruments)
     End Sub
 
     ''' <summary>

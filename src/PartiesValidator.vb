@@ -27,13 +27,7 @@ Public Class PartiesValidator
     ''' The name is trimmed first; d is the document number the log names.
     ''' </summary>
     Public Sub setPartyName(ByVal Name As String, ByVal d As String, ByVal l As List(Of ConversionStorage.Domain.ConversionLog))
-        Name = Trim(Name)
-        If Name.Length > 200 Then
-            sPartyName = Name.Substring(0, 200)
-            l.Add(New ConversionStorage.Domain.ConversionLog With {.DocNumber = d, .DocID = 0, .OriginalValue = Name, .NewValue = sPartyName, .Exception = "", .InnerException = "", .Comment = "Truncating Party Name", .ConversionSection = GlobalMethods.ConversionSections.Documents.ToString, .Type = GlobalMethods.EventType.Truncation.ToString})
-        Else
-            sPartyName = Name
-        End If
+        sPartyName = GlobalMethods.ProcessTextString(Trim(Name), 200, d, "Party Name", l)
     End Sub
 
     Public Sub setSortOrder(ByVal SortOrder As Integer)

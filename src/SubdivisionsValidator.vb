@@ -6,21 +6,15 @@ Public Class SubdivisionsValidator
     Private sCode As String = String.Empty
 
     Public Sub setSubdivisionName(ByVal Name As String, ByVal l As List(Of ConversionStorage.Domain.ConversionLog))
-        sName = Truncate(Name, 100, Name, "Truncating Subdivision Name", l)
+        sName = GlobalMethods.ProcessTextString(Name, 100, Name, "Subdivision Name", l, GlobalMethods.ConversionSections.Instruments)
     End Sub
 
     ''' <summary>
     ''' The subdivision's name goes into the log, since a subdivision has no document number.
     ''' </summary>
     Public Sub setSubCode(ByVal Code As String, ByVal Name As String, ByVal l As List(Of ConversionStorage.Domain.ConversionLog))
-        sCode = Truncate(Code, 20, Name, "Truncating Subdivision Code", l)
+        sCode = GlobalMethods.ProcessTextString(Code, 20, Name, "Subdivision Code", l, GlobalMethods.ConversionSections.Instruments)
     End Sub
-
-    Private Function Truncate(ByVal value As String, ByVal maxLength As Integer, ByVal name As String, ByVal comment As String, ByVal l As List(Of ConversionStorage.Domain.ConversionLog)) As String
-        If value.Length <= maxLength Then Return value
-        l.Add(New ConversionStorage.Domain.ConversionLog With {.DocNumber = name, .DocID = 0, .OriginalValue = value, .NewValue = value.Substring(0, maxLength), .Exception = "", .InnerException = "", .Comment = comment, .ConversionSection = GlobalMethods.ConversionSections.Instruments.ToString, .Type = GlobalMethods.EventType.Truncation.ToString})
-        Return value.Substring(0, maxLength)
-    End Function
 
     ''' <summary>
     ''' Nothing when no name was set.
