@@ -336,10 +336,11 @@ Partial Module BRIRIVO_TalviriaTX
                         Parties.StoreParties(partyList)
                     End If
 
-                    ' logs is the one list shared by every row of the run. It is passed whole to
-                    ' StoreConversionLogs here and is not cleared.
+                    ' logs is the one list shared by every row of the run. Clearing it after storing
+                    ' stops the next row from storing the same entries again.
                     If logs.Any Then
                         ConversionLogProvider.StoreConversionLogs(logs)
+                        logs.Clear()
                     End If
                 End If
             End If

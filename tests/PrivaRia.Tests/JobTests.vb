@@ -125,15 +125,15 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub MarriageStoresTheLicenceItsPartiesAndLogs()
+    Public Sub MarriageStoresTheLicencesTheirPartiesAndEachLogOnce()
         Using s As New StandIns
             s.Run("Marriage licences")
             Dim doc As DataRow = s.Query("SELECT * FROM Documents").Rows(0)
             Assert.Equal("ML-1-56", doc("DocNumber"))
-            Assert.Equal({"MARRIAGE LICENSE 7 19-ABCDEFG 2"}, s.Column("SELECT i.Name || ' ' || di.Book || ' ' || di.Page || ' ' || di.VolCert FROM DocumentInstruments di JOIN Instruments i ON i.ID = di.InstrumentId"))
+            Assert.Equal({"MARRIAGE LICENSE 7 19-ABCDEFG 2"}, s.Column("SELECT i.Name || ' ' || di.Book || ' ' || di.Page || ' ' || di.VolCert FROM DocumentInstruments di JOIN Instruments i ON i.ID = di.InstrumentId WHERE di.DocumentId = @Value", doc("DocID")))
             Assert.Equal({"1 JOHN DOE", "2 JANE ROE"}, s.Column("SELECT PartyType || ' ' || PartyName FROM Parties WHERE DocumentID = @Value ORDER BY PartyType", doc("DocID")))
-            Assert.Equal(1, s.Query("SELECT * FROM EventLogs").Rows.Count)
-            Assert.Equal({"Truncation"}, s.Column("SELECT Type FROM ConversionLogs"))
+            Assert.Equal(2, s.Query("SELECT * FROM EventLogs").Rows.Count)
+            Assert.Equal({"Truncation", "Truncation"}, s.Column("SELECT Type FROM ConversionLogs"))
         End Using
     End Sub
 
