@@ -48,7 +48,7 @@ Partial Module BRIRIVO_TalviriaTX
             If Not String.IsNullOrEmpty(docInstNameField) Then
                 instName = GetDataField(dr, docInstNameField)
                 For Each mapping As DataRow In typeMapping.Rows
-                    If String.Equals(GetDataField(mapping, instrumentCodeField), GetDataField(dr, docInstNameField), StringComparison.OrdinalIgnoreCase) AndAlso GetDataField(mapping, instrumentNameField) <> String.Empty Then
+                    If String.Equals(GetDataField(mapping, instrumentCodeField), instName, StringComparison.OrdinalIgnoreCase) AndAlso GetDataField(mapping, instrumentNameField) <> String.Empty Then
                         instName = GetDataField(mapping, instrumentNameField)
                         Exit For
                     End If
