@@ -194,7 +194,7 @@ Module BRIRIVO_TalviriaTX
             Dim CNI As GlobalMethods.CityStateZip
             Dim Doc As New Domain.Document
             Dim DocDate As Nullable(Of Date)
-            Dim RecordDate As Date
+            Dim RecordDate As Nullable(Of Date)
             Dim DocID As Integer
             ' Each document gets its own log list, so entries never carry over to the next record.
             Dim logs As New List(Of Domain.ConversionLog)

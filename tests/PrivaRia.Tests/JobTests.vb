@@ -85,7 +85,8 @@ Public Class JobTests
     Public Sub DocsStoresTheChosenReceptionsAndTheirLogs()
         Using s As New StandIns
             s.Run("Docs (receptions)")
-            Assert.Equal({"R-292461", "R-292462-ABCDEFGHIJK"}, s.Column("SELECT DocNumber FROM Documents ORDER BY DocNumber"))
+            Assert.Equal({"R-292461", "R-292462-ABCDEFGHIJK", "R-292463"}, s.Column("SELECT DocNumber FROM Documents ORDER BY DocNumber"))
+            Assert.Equal({"R-292463 1900-01-01"}, s.Column("SELECT d.DocNumber || ' ' || substr(d.RecDateTime, 1, 10) FROM ConversionLogs l JOIN Documents d ON d.DocID = l.DocID WHERE l.Comment = 'Invalid RecordDateTime'"))
             Assert.Equal({"R-292462-ABCDEFGHIJK"}, s.Column("SELECT d.DocNumber FROM ConversionLogs l JOIN Documents d ON d.DocID = l.DocID WHERE l.Type = 'Truncation'"))
         End Using
     End Sub
