@@ -121,7 +121,7 @@ Module BRIRIVO_TalviriaTX
             clog = New Domain.ConversionLog
             clog.ConversionSection = ConversionSections.Customers.ToString
             sDebit = Cleaner.cleanText(sDebit, logs, clog)
-            v.setDebit(False)
+            v.setDebit(sDebit)
 
             sCustomerCode = GetDataField(dr, "CustomerCode")
             clog = New Domain.ConversionLog
@@ -228,9 +228,9 @@ Module BRIRIVO_TalviriaTX
             sRecordTime = GetDataField(dr, recordTimeField)
             sRecordStatus = GetDataField(dr, "RECI_AM_PM")
             ' The date, time and AM/PM parts are joined as "date|time AM", for example
-            ' "3/4/1985|10:15 PM".
+            ' "3/4/1985|10:15 PM". One that is no date gets the default record date.
             RecordDate = ProcessDateTime(sRecordDate & "|" & sRecordTime & " " & sRecordStatus, sDocNumber, DocumentFields.RecordDateTime.ToString, logs)
-            RecordDate = DateValue(defaultRecordDate)
+            If Not RecordDate.HasValue Then RecordDate = DateValue(defaultRecordDate)
             Doc.RecDateTime = RecordDate
 
             sReceivedFrom = GetDataField(dr, "")
@@ -270,11 +270,12 @@ Module BRIRIVO_TalviriaTX
 
             'api call here
             DocID = 0
-            ' A document that fails to store is skipped together with its log entries, so no log
-            ' row refers to a document that was never written.
+            ' A document that fails to store is logged and skipped together with its log entries, so
+            ' no log row refers to a document that was never written.
             Try
                 Documents.StoreDocument(Doc)
             Catch ex As Exception
+                WriteConversionLog(0, sDocNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, String.Empty), "Exception occurred writing document record", ConversionSections.Documents.ToString, EventType.Exception.ToString)
                 Continue While
             End Try
 
@@ -586,11 +587,12 @@ Module BRIRIVO_TalviriaTX
                 cmdDest.Parameters.AddWithValue("@BirthDate", If(dtDate.HasValue, CObj(dtDate.Value), DBNull.Value))
                 cmdDest.Parameters.AddWithValue("@DocID", iDocID)
 
-                ' A failed update affects only this row. The loop goes on to the next death
-                ' record.
+                ' A failed update affects only this row; it is logged and the loop goes on to the next
+                ' death record.
                 Try
                     cmdDest.ExecuteNonQuery()
                 Catch ex As Exception
+                    WriteConversionLog(iDocID, sDocNum, sBirth, String.Empty, ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, String.Empty), "Exception occurred correcting birth date", ConversionSections.Documents.ToString, EventType.Exception.ToString)
                 End Try
             End If
         End While

@@ -9,7 +9,7 @@ Partial Module BRIRIVO_TalviriaTX
 #Region "Military"
     ''' <summary>
     ''' Converts one discharge row into a document, its instrument, an event log and the
-    ''' government-to-veteran parties. Any exception skips the rest of the row.
+    ''' government-to-veteran parties. Any exception is logged and skips the rest of the row.
     ''' </summary>
     Public Sub ProcessMilitary(dr As OdbcDataReader, con As SqlConnection, curr As Integer, ttl As Integer, logs As List(Of ConversionStorage.Domain.ConversionLog))
         Dim docValidator As New DocumentsValidator
@@ -43,8 +43,8 @@ Partial Module BRIRIVO_TalviriaTX
             docValidator.setDepartmentID(deptID)
             docValidator.setInstrumentName(con, "DD214", docNumber, logs)
             ' This pattern takes one- or two-digit month and day, and the 1/1/1800 default matches
-            ' it. Any other shape throws, and the Catch below drops the whole row before any
-            ' insert.
+            ' it. Any other shape throws, and the Catch below logs it and drops the whole row
+            ' before any insert.
             recordDate = Date.ParseExact(strRecDate, "M/d/yyyy", System.Globalization.CultureInfo.InvariantCulture)
             docValidator.setRecordDateTime(recordDate, False, logs, conversionLog)
             strNotes = String.Empty
@@ -148,7 +148,7 @@ Partial Module BRIRIVO_TalviriaTX
                 End If
             End If
         Catch ex As Exception
-
+            WriteConversionLog(0, GetDataField(dr, "Key"), String.Empty, String.Empty, ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, String.Empty), "Exception occurred processing military record", ConversionSections.Documents.ToString, EventType.Exception.ToString)
         End Try
     End Sub
 #End Region
@@ -190,7 +190,7 @@ Partial Module BRIRIVO_TalviriaTX
     End Sub
     ''' <summary>
     ''' Converts one marriage row into a document, its instrument, an event log and up to two
-    ''' parties. Any exception skips the rest of the row.
+    ''' parties. Any exception is logged and skips the rest of the row.
     ''' </summary>
     Public Sub ProcessMarriage(dr As OdbcDataReader, con As SqlConnection, curr As Integer, ttl As Integer, logs As List(Of ConversionStorage.Domain.ConversionLog))
         Dim docValidator As New DocumentsValidator
@@ -345,7 +345,7 @@ Partial Module BRIRIVO_TalviriaTX
                 End If
             End If
         Catch ex As Exception
-
+            WriteConversionLog(0, GetDataField(dr, "Key"), String.Empty, String.Empty, ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, String.Empty), "Exception occurred processing marriage record", ConversionSections.Documents.ToString, EventType.Exception.ToString)
         End Try
     End Sub
 #End Region

@@ -67,12 +67,12 @@ Partial Module BRIRIVO_TalviriaTX
                     If Not IO.Directory.Exists(destImagesPath & newRelativePath) Then IO.Directory.CreateDirectory(destImagesPath & newRelativePath)
                     If action = GlobalMethods.CopyOrMoveImage.Move Then
                         Try
-                            ' Any failure here is logged with the "already exists" text and the
-                            ' loop goes on. The page row below is stored whether or not the file
-                            ' arrived.
+                            ' Any failure here is logged with its reason, and the page row below
+                            ' is stored only when a file stands at the target.
                             IO.File.Move(imgPath & "\" & origFileName, destImagesPath & newRelativePath & "\" & newFileName)
                         Catch ex As Exception
-                            frmMain.WriteLogEntry(newFileName & " image file already exists")
+                            frmMain.WriteLogEntry(newFileName & " image file not moved: " & ex.Message)
+                            If Not IO.File.Exists(destImagesPath & newRelativePath & "\" & newFileName) Then Continue For
                         End Try
                     ElseIf action = GlobalMethods.CopyOrMoveImage.CopySkip Then
                         Try
@@ -147,7 +147,8 @@ Partial Module BRIRIVO_TalviriaTX
                         Try
                             IO.File.Move(imgPath & "\" & origFileName, destImagesPath & newRelativePath & "\" & newFileName)
                         Catch ex As Exception
-                            frmMain.WriteLogEntry(newFileName & " image file already exists")
+                            frmMain.WriteLogEntry(newFileName & " image file not moved: " & ex.Message)
+                            If Not IO.File.Exists(destImagesPath & newRelativePath & "\" & newFileName) Then Continue For
                         End Try
                     ElseIf action = GlobalMethods.CopyOrMoveImage.CopySkip Then
                         Try

@@ -70,7 +70,7 @@ Partial Module BRIRIVO_TalviriaTX
                     dateString = GlobalMethods.FormatDateString(dateString)
                     ' An empty or unusable entry date falls back to 01/01/1800, so ParseExact
                     ' always gets a value in the expected pattern. Any other text that does not
-                    ' match MM/dd/yyyy throws, and the rest of this record is skipped.
+                    ' match MM/dd/yyyy throws, and the rest of this record is skipped and logged.
                     If String.IsNullOrEmpty(dateString) Then dateString = "01/01/1800"
                     ' Invariant culture keeps "/" literal and the month first, whatever the
                     ' machine's regional settings are.
@@ -170,7 +170,7 @@ Partial Module BRIRIVO_TalviriaTX
                     Next
                     ConversionStorage.DataController.ConversionLogProvider.StoreConversionLogs(logs)
                     ' Clearing stops these entries from being stored again with the next record.
-                    ' Logs raised after this point stay in the list until a later flush.
+                    ' Logs raised after this point are stored at the end of the record.
                     logs.Clear()
                 End If
 
@@ -543,8 +543,17 @@ Partial Module BRIRIVO_TalviriaTX
                 End If
             End If
         Catch ex As Exception
-
+            GlobalMethods.WriteConversionLog(docID, currentItem.DocNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, String.Empty), "Exception occurred processing " & typ & " record", GlobalMethods.ConversionSections.BirthAndDeath.ToString, GlobalMethods.EventType.Exception.ToString)
         End Try
+
+        ' Entries raised after the flush above, or before a failure, belong to this record too.
+        If logs.Any Then
+            For Each convLog In logs
+                convLog.DocID = docID
+            Next
+            ConversionStorage.DataController.ConversionLogProvider.StoreConversionLogs(logs)
+            logs.Clear()
+        End If
     End Sub
 
     ''' <summary>

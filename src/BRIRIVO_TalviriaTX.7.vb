@@ -153,7 +153,7 @@ Partial Module BRIRIVO_TalviriaTX
     ''' Copies, skips or moves one page file per the main window's choice, and registers it as
     ''' CorrectBDImages does: the next page of the document, named &lt;docNumber&gt;-&lt;page&gt;.tif, in
     ''' &lt;department&gt;\yyyy\MMM\dd (the record date) under resource_path\Images. A missing file
-    ''' is logged as "Image Path Not Found".
+    ''' is logged as "Image Path Not Found"; one that cannot be placed gets no page row.
     ''' </summary>
     Private Sub StorePageImage(ByVal conDest As SqlConnection, ByVal docID As Integer, ByVal docNumber As String, ByVal department As String, ByVal sourceFile As String)
         If Not IO.File.Exists(sourceFile) Then
@@ -174,7 +174,8 @@ Partial Module BRIRIVO_TalviriaTX
         Try
             StoreHistoricalIndexImage(sourceFile, destImagesPath & newRelativePath & "\" & newFileName, action)
         Catch ex As Exception
-            frmMain.WriteLogEntry(newFileName & " image file already exists")
+            frmMain.WriteLogEntry(newFileName & " image file not placed: " & ex.Message)
+            If Not IO.File.Exists(destImagesPath & newRelativePath & "\" & newFileName) Then Return
         End Try
         If ImageExists(conDest, docID, pageNumber) = False Then
             Try
