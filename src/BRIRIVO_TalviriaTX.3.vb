@@ -241,7 +241,7 @@ Module BRIRIVO_TalviriaTX
             sReturnTitle = ProcessTextString(sReturnTitle, 50, sDocNumber, DocumentFields.ReturnTo.ToString, logs)
 
             sConfidentialName = GetDataField(dr, "")
-            sReturnCity = ProcessTextString(sConfidentialName, 50, sDocNumber, DocumentFields.ReturnCity.ToString, logs)
+            sReturnCity = ProcessTextString(ProcessCSZ(sConfidentialName).City, 50, sDocNumber, DocumentFields.ReturnCity.ToString, logs)
 
             CNI = ProcessCSZ(sConfidentialName)
             ' A state longer than two characters is treated as a full name and replaced by its

@@ -230,7 +230,7 @@ Partial Module BRIRIVO_TalviriaTX
             End If
             docValidator.setDocNumber(strDocNumber)
             docValidator.setDepartmentID(deptID)
-            docValidator.setInstrumentName(con, "MARRIAGE LICENSE", conversionLog.DocNumber, logs)
+            docValidator.setInstrumentName(con, "MARRIAGE LICENSE", strDocNumber, logs)
             strRecDate = String.Empty
             If Not IsDBNull(dr("RecordDate")) Then
                 strRecDate = Trim(dr("RecordDate"))
@@ -270,15 +270,15 @@ Partial Module BRIRIVO_TalviriaTX
             ' book, so "BOOK: 12" gives "12". The note itself was already stored above.
             If strNotes.Contains("BOOK:") Then
                 strBook = Trim(strNotes.Replace("BOOK:", ""))
-                docValidator.setBook(strBook, conversionLog.DocNumber, logs)
+                docValidator.setBook(strBook, strDocNumber, logs)
             End If
             If Not IsDBNull(dr("Vol")) Then
                 strVolume = Trim(dr("Vol"))
-                docValidator.setVolume(strVolume, conversionLog.DocNumber, logs)
+                docValidator.setVolume(strVolume, strDocNumber, logs)
             End If
             If Not IsDBNull(dr("Page")) Then
                 strPageNum = Trim(dr("Page"))
-                docValidator.setPage(strPageNum, conversionLog.DocNumber, logs)
+                docValidator.setPage(strPageNum, strDocNumber, logs)
             End If
 
             doc = New Document

@@ -408,7 +408,7 @@ Partial Module BRIRIVO_TalviriaTX
         Catch ex As Exception
             WriteConversionLog(0, String.Empty, String.Empty, String.Empty, ex.Message, _
                        If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, String.Empty), "Exception occurred writing subdivision", _
-                       GlobalMethods.ConversionSections.Customers.ToString, GlobalMethods.EventType.Exception.ToString)
+                       GlobalMethods.ConversionSections.Subdivisions.ToString, GlobalMethods.EventType.Exception.ToString)
         End Try
     End Sub
 #End Region

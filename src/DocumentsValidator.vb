@@ -231,7 +231,7 @@ Public Class DocumentsValidator
         iPages = Pages
     End Sub
     Public Sub setPaid(ByVal Paid As Decimal, ByVal value As String, ByVal d As String, ByVal l As List(Of ConversionStorage.Domain.ConversionLog))
-        If Not IsNothing(Paid) Then
+        If Paid <> 0 Then
             dPaid = Paid
         ElseIf Not String.IsNullOrEmpty(value) Then
             If IsNumeric(value) Then
@@ -251,7 +251,7 @@ Public Class DocumentsValidator
         End If
     End Sub
     Public Sub setConsideration(ByVal Consideration As Decimal, ByVal value As String, ByVal d As String, ByVal l As List(Of ConversionStorage.Domain.ConversionLog))
-        If Not IsNothing(Consideration) Then
+        If Consideration <> 0 Then
             dConsideration = Consideration
         ElseIf Not String.IsNullOrEmpty(value) Then
             If IsNumeric(value) Then

@@ -14,6 +14,7 @@ Public Module GlobalMethods
         Documents
         Images
         BirthAndDeath
+        Subdivisions
     End Enum
 
     Public Enum EventType

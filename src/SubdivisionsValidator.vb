@@ -6,14 +6,14 @@ Public Class SubdivisionsValidator
     Private sCode As String = String.Empty
 
     Public Sub setSubdivisionName(ByVal Name As String, ByVal l As List(Of ConversionStorage.Domain.ConversionLog))
-        sName = GlobalMethods.ProcessTextString(Name, 100, Name, "Subdivision Name", l, GlobalMethods.ConversionSections.Instruments)
+        sName = GlobalMethods.ProcessTextString(Name, 100, Name, "Subdivision Name", l, GlobalMethods.ConversionSections.Subdivisions)
     End Sub
 
     ''' <summary>
     ''' The subdivision's name goes into the log, since a subdivision has no document number.
     ''' </summary>
     Public Sub setSubCode(ByVal Code As String, ByVal Name As String, ByVal l As List(Of ConversionStorage.Domain.ConversionLog))
-        sCode = GlobalMethods.ProcessTextString(Code, 20, Name, "Subdivision Code", l, GlobalMethods.ConversionSections.Instruments)
+        sCode = GlobalMethods.ProcessTextString(Code, 20, Name, "Subdivision Code", l, GlobalMethods.ConversionSections.Subdivisions)
     End Sub
 
     ''' <summary>

@@ -95,11 +95,13 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub DocumentsValidatorCarriesTheFilingFee()
+    Public Sub DocumentsValidatorCarriesTheFilingFeeAndAConsiderationGivenAsText()
         Dim doc As New DocumentsValidator
         doc.setDocNumber("D-1")
         doc.setPaid(12.5D, "12.50", "D-1", logs)
+        doc.setConsideration(0D, "150.00", "D-1", logs)
         Assert.Equal(12.5D, doc.Validate(logs).Paid)
+        Assert.Equal(150D, doc.Validate(logs).Consideration)
     End Sub
 
     <Fact>
