@@ -49,9 +49,8 @@ Partial Module BRIRIVO_TalviriaTX
             If typ = "Birth" Then
                 departmentID = GlobalMethods.GetDepartmentID(conDest, "Birth")
                 validator.setDepartmentID(departmentID)
-                If Not String.IsNullOrEmpty("Key") Then
-                    docNumber = GlobalMethods.GetDataField(dr, "Key")
-                    docNumber = docNumber
+                If Not String.IsNullOrEmpty(birthKeyField) Then
+                    docNumber = GlobalMethods.GetDataField(dr, birthKeyField)
                     ' docDB keeps the key as read, before cleaning. The conversion key and the
                     ' image folder are built from it, so they match the source export rather than
                     ' the cleaned number.
@@ -65,8 +64,8 @@ Partial Module BRIRIVO_TalviriaTX
 
                 dateString = String.Empty
                 recordDate = Nothing
-                If Not String.IsNullOrEmpty("DateEntered") Then
-                    dateString = GlobalMethods.GetDataField(dr, "DateEntered")
+                If Not String.IsNullOrEmpty(birthDateEnteredField) Then
+                    dateString = GlobalMethods.GetDataField(dr, birthDateEnteredField)
                     dateString = GlobalMethods.FormatDateString(dateString)
                     ' An empty or unusable entry date falls back to 01/01/1800, so ParseExact
                     ' always gets a value in the expected pattern. Any other text that does not
@@ -87,8 +86,8 @@ Partial Module BRIRIVO_TalviriaTX
                     validator.setFileNumber(recNum, logs, currentItem)
                 End If
 
-                If Not String.IsNullOrEmpty("Comments") Then
-                    notes = GlobalMethods.GetDataField(dr, "Comments")
+                If Not String.IsNullOrEmpty(birthCommentsField) Then
+                    notes = GlobalMethods.GetDataField(dr, birthCommentsField)
                     notes = Cleaner.cleanText(notes, logs, currentItem)
                     ' Only non-empty values reach setNotes, so an empty column adds no label to
                     ' the notes.
@@ -97,8 +96,8 @@ Partial Module BRIRIVO_TalviriaTX
                     End If
                 End If
 
-                If Not String.IsNullOrEmpty("Document") Then
-                    notes = GlobalMethods.GetDataField(dr, "Document")
+                If Not String.IsNullOrEmpty(birthDocTypeField) Then
+                    notes = GlobalMethods.GetDataField(dr, birthDocTypeField)
                     notes = Cleaner.cleanText(notes, logs, currentItem)
                     If Not String.IsNullOrEmpty(notes) Then
                         notes = "DOCUMENT: " + notes
@@ -120,16 +119,16 @@ Partial Module BRIRIVO_TalviriaTX
                 ' instrument share the same type.
                 validator.setInstrumentName(conDest, documentType, currentItem.DocNumber, logs)
 
-                If Not String.IsNullOrEmpty("Volume") Then
-                    notes = GlobalMethods.GetDataField(dr, "Volume")
+                If Not String.IsNullOrEmpty(birthBookField) Then
+                    notes = GlobalMethods.GetDataField(dr, birthBookField)
                     notes = Cleaner.cleanText(notes, logs, currentItem)
                     ' The source's Volume column goes to the book field, while BookCategory goes
                     ' to the volume field below.
                     validator.setBook(notes, currentItem.DocNumber, logs)
                 End If
 
-                If Not String.IsNullOrEmpty("Page") Then
-                    notes = GlobalMethods.GetDataField(dr, "Page")
+                If Not String.IsNullOrEmpty(birthPageField) Then
+                    notes = GlobalMethods.GetDataField(dr, birthPageField)
                     notes = Cleaner.cleanText(notes, logs, currentItem)
                     validator.setPage(notes, currentItem.DocNumber, logs)
                 End If
@@ -187,32 +186,32 @@ Partial Module BRIRIVO_TalviriaTX
                     BDValidator.setLastName(lastName, True, logs, currentItem)
                 End If
 
-                If Not String.IsNullOrEmpty("FirstName") Then
-                    firstName = GlobalMethods.GetDataField(dr, "FirstName")
+                If Not String.IsNullOrEmpty(birthFirstNameField) Then
+                    firstName = GlobalMethods.GetDataField(dr, birthFirstNameField)
                     firstName = Cleaner.cleanText(firstName, logs, currentItem)
                     BDValidator.setFirstName(firstName, True, logs, currentItem)
                 End If
 
-                If Not String.IsNullOrEmpty("MiddleName") Then
-                    middleName = GlobalMethods.GetDataField(dr, "MiddleName")
+                If Not String.IsNullOrEmpty(birthMiddleNameField) Then
+                    middleName = GlobalMethods.GetDataField(dr, birthMiddleNameField)
                     middleName = Cleaner.cleanText(middleName, logs, currentItem)
                     BDValidator.setMiddleName(middleName, True, logs, currentItem)
                 End If
 
-                If Not String.IsNullOrEmpty("FatherName") Then
-                    fatherName = GlobalMethods.GetDataField(dr, "FatherName")
+                If Not String.IsNullOrEmpty(birthFatherNameField) Then
+                    fatherName = GlobalMethods.GetDataField(dr, birthFatherNameField)
                     fatherName = Cleaner.cleanText(fatherName, logs, currentItem)
                     BDValidator.setFatherName(fatherName, True, logs, currentItem)
                 End If
 
-                If Not String.IsNullOrEmpty("MotherName") Then
-                    motherName = GlobalMethods.GetDataField(dr, "MotherName")
+                If Not String.IsNullOrEmpty(birthMotherNameField) Then
+                    motherName = GlobalMethods.GetDataField(dr, birthMotherNameField)
                     motherName = Cleaner.cleanText(motherName, logs, currentItem)
                     BDValidator.setMotherName(motherName, True, logs, currentItem)
                 End If
 
-                If Not String.IsNullOrEmpty("Sex") Then
-                    motherName = GlobalMethods.GetDataField(dr, "Sex")
+                If Not String.IsNullOrEmpty(birthSexField) Then
+                    motherName = GlobalMethods.GetDataField(dr, birthSexField)
                     gender = String.Empty
                     motherName = Cleaner.cleanText(motherName, logs, currentItem)
                     ' Only an exact "M" or "F" after cleaning maps to a gender. Any other value,
@@ -268,8 +267,8 @@ Partial Module BRIRIVO_TalviriaTX
                 If Not IsNothing(bdRecord) Then
                     ConversionStorage.DataController.BirthAndDeath.StoreBirthAndDeath(bdRecord)
 
-                    If Not String.IsNullOrEmpty("ImageKey") Then
-                        imageLocation = GlobalMethods.GetDataField(dr, "ImageKey")
+                    If Not String.IsNullOrEmpty(birthImageKeyField) Then
+                        imageLocation = GlobalMethods.GetDataField(dr, birthImageKeyField)
                         If Not String.IsNullOrEmpty(imageLocation) Then
                             ' One field can hold several image keys separated by character 253.
                             ' For example, "A" & Chr(253) & "B" splits into {"A", "B"}.
@@ -287,19 +286,18 @@ Partial Module BRIRIVO_TalviriaTX
                 ' place of death, cemetery, plot and informant are added.
                 departmentID = GlobalMethods.GetDepartmentID(conDest, "Death")
                 validator.setDepartmentID(departmentID)
-                If Not String.IsNullOrEmpty("Key") Then
-                    docNumber = GlobalMethods.GetDataField(dr, "Key")
+                If Not String.IsNullOrEmpty(deathKeyField) Then
+                    docNumber = GlobalMethods.GetDataField(dr, deathKeyField)
                     docDB = docNumber
                     currentItem.DocNumber = docNumber
-                    docNumber = docNumber
                     docNumber = Cleaner.cleanText(docNumber, logs, currentItem)
                     validator.setDocNumber(docNumber)
                 End If
 
                 dateString = String.Empty
                 recordDate = Nothing
-                If Not String.IsNullOrEmpty("DateEntered") Then
-                    dateString = GlobalMethods.GetDataField(dr, "DateEntered")
+                If Not String.IsNullOrEmpty(deathDateEnteredField) Then
+                    dateString = GlobalMethods.GetDataField(dr, deathDateEnteredField)
                     dateString = GlobalMethods.FormatDateString(dateString)
                     If String.IsNullOrEmpty(dateString) Then dateString = "01/01/1800"
                     recordDate = DateTime.ParseExact(dateString, "MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)
@@ -313,16 +311,16 @@ Partial Module BRIRIVO_TalviriaTX
                     validator.setFileNumber(recNum, logs, currentItem)
                 End If
 
-                If Not String.IsNullOrEmpty("Comments") Then
-                    notes = GlobalMethods.GetDataField(dr, "Comments")
+                If Not String.IsNullOrEmpty(deathCommentsField) Then
+                    notes = GlobalMethods.GetDataField(dr, deathCommentsField)
                     notes = Cleaner.cleanText(notes, logs, currentItem)
                     If Not String.IsNullOrEmpty(notes) Then
                         validator.setNotes(notes, logs, currentItem)
                     End If
                 End If
 
-                If Not String.IsNullOrEmpty("Document") Then
-                    notes = GlobalMethods.GetDataField(dr, "Document")
+                If Not String.IsNullOrEmpty(deathDocTypeField) Then
+                    notes = GlobalMethods.GetDataField(dr, deathDocTypeField)
                     notes = Cleaner.cleanText(notes, logs, currentItem)
                     If Not String.IsNullOrEmpty(notes) Then
                         notes = "DOCUMENT: " + notes
@@ -362,14 +360,14 @@ Partial Module BRIRIVO_TalviriaTX
                 documentType = "DEATH CERTIFICATE"
                 validator.setInstrumentName(conDest, documentType, currentItem.DocNumber, logs)
 
-                If Not String.IsNullOrEmpty("Volume") Then
-                    notes = GlobalMethods.GetDataField(dr, "Volume")
+                If Not String.IsNullOrEmpty(deathBookField) Then
+                    notes = GlobalMethods.GetDataField(dr, deathBookField)
                     notes = Cleaner.cleanText(notes, logs, currentItem)
                     validator.setBook(notes, currentItem.DocNumber, logs)
                 End If
 
-                If Not String.IsNullOrEmpty("Page") Then
-                    notes = GlobalMethods.GetDataField(dr, "Page")
+                If Not String.IsNullOrEmpty(deathPageField) Then
+                    notes = GlobalMethods.GetDataField(dr, deathPageField)
                     notes = Cleaner.cleanText(notes, logs, currentItem)
                     validator.setPage(notes, currentItem.DocNumber, logs)
                 End If
@@ -416,32 +414,32 @@ Partial Module BRIRIVO_TalviriaTX
                     BDValidator.setLastName(lastName, True, logs, currentItem)
                 End If
 
-                If Not String.IsNullOrEmpty("FirstName") Then
-                    firstName = GlobalMethods.GetDataField(dr, "FirstName")
+                If Not String.IsNullOrEmpty(deathFirstNameField) Then
+                    firstName = GlobalMethods.GetDataField(dr, deathFirstNameField)
                     firstName = Cleaner.cleanText(firstName, logs, currentItem)
                     BDValidator.setFirstName(firstName, True, logs, currentItem)
                 End If
 
-                If Not String.IsNullOrEmpty("MiddleName") Then
-                    middleName = GlobalMethods.GetDataField(dr, "MiddleName")
+                If Not String.IsNullOrEmpty(deathMiddleNameField) Then
+                    middleName = GlobalMethods.GetDataField(dr, deathMiddleNameField)
                     middleName = Cleaner.cleanText(middleName, logs, currentItem)
                     BDValidator.setMiddleName(middleName, True, logs, currentItem)
                 End If
 
-                If Not String.IsNullOrEmpty("FatherName") Then
-                    fatherName = GlobalMethods.GetDataField(dr, "FatherName")
+                If Not String.IsNullOrEmpty(deathFatherNameField) Then
+                    fatherName = GlobalMethods.GetDataField(dr, deathFatherNameField)
                     fatherName = Cleaner.cleanText(fatherName, logs, currentItem)
                     BDValidator.setFatherName(fatherName, True, logs, currentItem)
                 End If
 
-                If Not String.IsNullOrEmpty("MotherName") Then
-                    motherName = GlobalMethods.GetDataField(dr, "MotherName")
+                If Not String.IsNullOrEmpty(deathMotherNameField) Then
+                    motherName = GlobalMethods.GetDataField(dr, deathMotherNameField)
                     motherName = Cleaner.cleanText(motherName, logs, currentItem)
                     BDValidator.setMotherName(motherName, True, logs, currentItem)
                 End If
 
-                If Not String.IsNullOrEmpty("Sex") Then
-                    motherName = GlobalMethods.GetDataField(dr, "Sex")
+                If Not String.IsNullOrEmpty(deathSexField) Then
+                    motherName = GlobalMethods.GetDataField(dr, deathSexField)
                     gender = String.Empty
                     motherName = Cleaner.cleanText(motherName, logs, currentItem)
                     If motherName = "M" Then
@@ -533,8 +531,8 @@ Partial Module BRIRIVO_TalviriaTX
 
                 If Not IsNothing(bdRecord) Then
                     ConversionStorage.DataController.BirthAndDeath.StoreBirthAndDeath(bdRecord)
-                    If Not String.IsNullOrEmpty("ImageKey") Then
-                        imageLocation = GlobalMethods.GetDataField(dr, "ImageKey")
+                    If Not String.IsNullOrEmpty(deathImageKeyField) Then
+                        imageLocation = GlobalMethods.GetDataField(dr, deathImageKeyField)
                         If Not String.IsNullOrEmpty(imageLocation) Then
                             imageKeys = imageLocation.Split(Chr(253))
                             ProcessBDImages(conDest, docID, typ & "\" & docDB, imageKeys)

@@ -217,7 +217,7 @@ Module BRIRIVO_TalviriaTX
             sInstrumentName = GetDataField(dr, instrumentNameField)
             sInstrumentName = ProcessTextString(sInstrumentName, 50, sDocNumber, InstrumentFields.Name.ToString, logs)
 
-            sInstrumentCode = GetDataField(dr, "InstDesc")
+            sInstrumentCode = GetDataField(dr, instrumentCodeField)
             sInstrumentCode = ProcessTextString(sInstrumentCode, 15, sDocNumber, InstrumentFields.Code.ToString, logs)
 
             sRecordDocumentDate = GetDataField(dr, documentDateField)
@@ -233,14 +233,14 @@ Module BRIRIVO_TalviriaTX
             If Not RecordDate.HasValue Then RecordDate = DateValue(defaultRecordDate)
             Doc.RecDateTime = RecordDate
 
-            sReceivedFrom = GetDataField(dr, "")
+            sReceivedFrom = GetDataField(dr, receiveFromField)
             sReceivedFrom = ProcessTextString(sReceivedFrom, 50, sDocNumber, DocumentsValidator.Field.ReceivedFrom.ToString, logs)
             Doc.ReceivedFrom = sReceivedFrom
 
-            sReturnTitle = GetDataField(dr, "")
+            sReturnTitle = GetDataField(dr, returnToField)
             sReturnTitle = ProcessTextString(sReturnTitle, 50, sDocNumber, DocumentFields.ReturnTo.ToString, logs)
 
-            sConfidentialName = GetDataField(dr, "")
+            sConfidentialName = GetDataField(dr, returnCityField)
             sReturnCity = ProcessTextString(ProcessCSZ(sConfidentialName).City, 50, sDocNumber, DocumentFields.ReturnCity.ToString, logs)
 
             CNI = ProcessCSZ(sConfidentialName)
@@ -558,8 +558,8 @@ Module BRIRIVO_TalviriaTX
         dr = cmdSrc.ExecuteReader
 
         While dr.Read
-            If Not String.IsNullOrEmpty("Key") Then
-                sKey = GetDataField(dr, "Key")
+            If Not String.IsNullOrEmpty(deathKeyField) Then
+                sKey = GetDataField(dr, deathKeyField)
                 ' The raw key is kept for log entries and status text. The cleaned key is used to
                 ' look up the document.
                 sDocNum = sKey

@@ -476,6 +476,7 @@ Partial Module BRIRIVO_TalviriaTX
         Dim validator As New LegalsValidator
         Dim docNum As String = String.Empty
         Dim docID As Integer = 0
+        Dim city As String
         Dim subCode As String
         Dim buildLegal As String
         Dim legalList As New List(Of Domain.Legal)
@@ -505,58 +506,58 @@ Partial Module BRIRIVO_TalviriaTX
             validator.setDocID(docID, previousLegalDocNum, logs)
         End If
 
-        If Not String.IsNullOrEmpty("") Then
-            If Not IsDBNull(dr("")) Then
-                subCode = Trim(dr(""))
+        If Not String.IsNullOrEmpty(legalCityField) Then
+            If Not IsDBNull(dr(legalCityField)) Then
+                city = Trim(dr(legalCityField))
             End If
         End If
 
-        If Not String.IsNullOrEmpty("") Then
-            If Not IsDBNull(dr("")) Then
-                instNum = Trim(dr(""))
-                iSubId = GlobalMethods.GetSubID(con, instNum)
+        If Not String.IsNullOrEmpty(legalSubdivisionField) Then
+            If Not IsDBNull(dr(legalSubdivisionField)) Then
+                subCode = Trim(dr(legalSubdivisionField))
+                iSubId = GlobalMethods.GetSubID(con, subCode)
                 validator.setSubdivisionID(iSubId)
             End If
         End If
 
-        If Not String.IsNullOrEmpty("") Then
-            If Not IsDBNull(dr("")) Then
-                buildLegal = Trim(dr(""))
+        If Not String.IsNullOrEmpty(legalBlockField) Then
+            If Not IsDBNull(dr(legalBlockField)) Then
+                buildLegal = Trim(dr(legalBlockField))
                 validator.setBlock(buildLegal)
             End If
         End If
 
-        If Not String.IsNullOrEmpty("") Then
-            If Not IsDBNull(dr("")) Then
-                buildLegal = Trim(dr(""))
+        If Not String.IsNullOrEmpty(legalLotField) Then
+            If Not IsDBNull(dr(legalLotField)) Then
+                buildLegal = Trim(dr(legalLotField))
                 validator.setLot(buildLegal)
             End If
         End If
 
-        If Not String.IsNullOrEmpty("") Then
-            If Not IsDBNull(dr("")) Then
-                buildLegal = Trim(dr(""))
+        If Not String.IsNullOrEmpty(legalTwpField) Then
+            If Not IsDBNull(dr(legalTwpField)) Then
+                buildLegal = Trim(dr(legalTwpField))
                 validator.setTwp(buildLegal)
             End If
         End If
 
-        If Not String.IsNullOrEmpty("") Then
-            If Not IsDBNull(dr("")) Then
-                buildLegal = Trim(dr(""))
+        If Not String.IsNullOrEmpty(legalRgeField) Then
+            If Not IsDBNull(dr(legalRgeField)) Then
+                buildLegal = Trim(dr(legalRgeField))
                 validator.setRge(buildLegal)
             End If
         End If
 
-        If Not String.IsNullOrEmpty("") Then
-            If Not IsDBNull(dr("")) Then
-                buildLegal = Trim(dr(""))
+        If Not String.IsNullOrEmpty(legalSecField) Then
+            If Not IsDBNull(dr(legalSecField)) Then
+                buildLegal = Trim(dr(legalSecField))
                 validator.setSec(buildLegal)
             End If
         End If
 
-        If Not String.IsNullOrEmpty("") Then
-            If Not IsDBNull(dr("")) Then
-                buildLegal = Trim(dr(""))
+        If Not String.IsNullOrEmpty(legalDescField) Then
+            If Not IsDBNull(dr(legalDescField)) Then
+                buildLegal = Trim(dr(legalDescField))
                 validator.setLegal(buildLegal)
             End If
         End If
@@ -586,44 +587,44 @@ Partial Module BRIRIVO_TalviriaTX
             End If
         End If
 
-        If Not String.IsNullOrEmpty("") Then
-            If Not IsDBNull(dr("")) Then
-                custom1 = Trim(dr(""))
+        If Not String.IsNullOrEmpty(legal1Field) Then
+            If Not IsDBNull(dr(legal1Field)) Then
+                custom1 = Trim(dr(legal1Field))
                 validator.setCustom1(custom1)
             End If
         End If
 
-        If Not String.IsNullOrEmpty("") Then
-            If Not IsDBNull(dr("")) Then
-                custom2 = Trim(dr(""))
+        If Not String.IsNullOrEmpty(legal2Field) Then
+            If Not IsDBNull(dr(legal2Field)) Then
+                custom2 = Trim(dr(legal2Field))
                 validator.setCustom2(custom2)
             End If
         End If
 
-        If Not String.IsNullOrEmpty("") Then
-            If Not IsDBNull(dr("")) Then
-                custom3 = Trim(dr(""))
+        If Not String.IsNullOrEmpty(legal3Field) Then
+            If Not IsDBNull(dr(legal3Field)) Then
+                custom3 = Trim(dr(legal3Field))
                 validator.setCustom3(custom3)
             End If
         End If
 
-        If Not String.IsNullOrEmpty("") Then
-            If Not IsDBNull(dr("")) Then
-                page = CInt(Val(dr("") & ""))
+        If Not String.IsNullOrEmpty(legalPageField) Then
+            If Not IsDBNull(dr(legalPageField)) Then
+                page = CInt(Val(dr(legalPageField) & ""))
                 validator.setPage(page)
             End If
         End If
 
-        If Not String.IsNullOrEmpty("") Then
-            If Not IsDBNull(dr("")) Then
-                surveyName = Trim(dr(""))
+        If Not String.IsNullOrEmpty(legalSurveyNameField) Then
+            If Not IsDBNull(dr(legalSurveyNameField)) Then
+                surveyName = Trim(dr(legalSurveyNameField))
                 validator.setSurveyName(surveyName)
             End If
         End If
 
-        If Not String.IsNullOrEmpty("") Then
-            If Not IsDBNull(dr("")) Then
-                abstractNumber = CInt(Val(dr("") & ""))
+        If Not String.IsNullOrEmpty(legalAbstractNumberField) Then
+            If Not IsDBNull(dr(legalAbstractNumberField)) Then
+                abstractNumber = CInt(Val(dr(legalAbstractNumberField) & ""))
             End If
         End If
 
