@@ -45,8 +45,8 @@ Partial Module BRIRIVO_TalviriaTX
             imgPath = srcPath & "Birth\"
             ' The trimmed number is used for the folder name, the document lookup and the new file
             ' names alike.
-            Dim recNo As String = Trim(drSource("DocNumber")), destDocNumber As Integer
-            destDocNumber = GetDocID(conDest, recNo, 5)
+            Dim recNo As String = Trim(drSource("DocNumber")), destDocID As Integer
+            destDocID = GetDocID(conDest, recNo, 5)
             imgPath &= recNo
             Dim di As New IO.DirectoryInfo(imgPath)
             UpdateStatus("Adding images for birth record " & recNo, False)
@@ -56,9 +56,9 @@ Partial Module BRIRIVO_TalviriaTX
                     ' The page count is read again for every file, so the number follows whatever
                     ' pages were registered before this file. With 2 pages stored for record 1234,
                     ' this file becomes "1234-0003.tif".
-                    Dim nextPageNum As Integer = GetDocPages(conDest, destDocNumber) + 1
+                    Dim nextPageNum As Integer = GetDocPages(conDest, destDocID) + 1
                     newFileName = recNo & "-" & nextPageNum.ToString.PadLeft(4, "0"c) & ".tif"
-                    Dim docDate As Date = GetRecordDate(conDest, destDocNumber)
+                    Dim docDate As Date = GetRecordDate(conDest, destDocID)
                     ' In the format, "\\" yields a literal backslash. A date of 5 March 2001 gives
                     ' "Birth\2001\Mar\05", with the month abbreviation taken from the current
                     ' culture.
@@ -97,11 +97,11 @@ Partial Module BRIRIVO_TalviriaTX
                         End If
                     End If
                     ' Skips storing a second row for the same document and page number.
-                    If ImageExists(conDest, destDocNumber, nextPageNum) = False Then 'store the record(s) we just copied
-                        Dim destImage As New ConversionStorage.Domain.Image With {.DocID = destDocNumber, .FileName = newFileName, .RelativePath = newRelativePath, .PageNumber = nextPageNum}
+                    If ImageExists(conDest, destDocID, nextPageNum) = False Then 'store the record(s) we just copied
+                        Dim destImage As New ConversionStorage.Domain.Image With {.DocID = destDocID, .FileName = newFileName, .RelativePath = newRelativePath, .PageNumber = nextPageNum}
                         Try
                             ConversionStorage.DataController.Images.StoreImage(destImage)
-                            WriteConversionLog(destDocNumber, recNo, String.Empty, String.Empty, String.Empty, "Added Birth Image from update utility", "Image Added", "Images", "Found Image")
+                            WriteConversionLog(destDocID, recNo, String.Empty, String.Empty, String.Empty, "Added Birth Image from update utility", "Image Added", "Images", "Found Image")
                         Catch ex As Exception
                             ' DocNumber is the file name up to the first hyphen, so
                             ' "1234-0003.tif" gives "1234".
@@ -112,7 +112,7 @@ Partial Module BRIRIVO_TalviriaTX
                 Next
             Else
                 ' A record without a source folder gets one log entry and no pages.
-                WriteConversionLog(destDocNumber, recNo, String.Empty, String.Empty, String.Empty, String.Empty, "Image Path Not Found", "Images", "Path Not Found")
+                WriteConversionLog(destDocID, recNo, String.Empty, String.Empty, String.Empty, String.Empty, "Image Path Not Found", "Images", "Path Not Found")
             End If
         Loop
         drSource.Close()
@@ -128,19 +128,19 @@ Partial Module BRIRIVO_TalviriaTX
         drSource = cmdSrc.ExecuteReader
         Do While drSource.Read
             imgPath = srcPath & "Death\"
-            Dim recNo As String = Trim(drSource("DocNumber")), destDocNumber As Integer
+            Dim recNo As String = Trim(drSource("DocNumber")), destDocID As Integer
             ' The Death pass repeats the Birth steps with its own department, folder and lookup
             ' argument.
-            destDocNumber = GetDocID(conDest, recNo, 7)
+            destDocID = GetDocID(conDest, recNo, 7)
             imgPath &= recNo
             Dim di As New IO.DirectoryInfo(imgPath)
             UpdateStatus("Adding images for death record " & recNo, False)
             If IO.Directory.Exists(di.FullName) Then
                 For Each fi As IO.FileInfo In di.GetFiles("*.TIF", IO.SearchOption.TopDirectoryOnly)
                     Dim origFileName As String = fi.Name, newFileName As String
-                    Dim nextPageNum As Integer = GetDocPages(conDest, destDocNumber) + 1
+                    Dim nextPageNum As Integer = GetDocPages(conDest, destDocID) + 1
                     newFileName = recNo & "-" & nextPageNum.ToString.PadLeft(4, "0"c) & ".tif"
-                    Dim docDate As Date = GetRecordDate(conDest, destDocNumber)
+                    Dim docDate As Date = GetRecordDate(conDest, destDocID)
                     Dim newRelativePath As String = "Death\" & Format(docDate, "yyyy\\MMM\\dd")
                     If Not IO.Directory.Exists(destImagesPath & newRelativePath) Then IO.Directory.CreateDirectory(destImagesPath & newRelativePath)
                     If action = GlobalMethods.CopyOrMoveImage.Move Then
@@ -167,11 +167,11 @@ Partial Module BRIRIVO_TalviriaTX
                             IO.File.Copy(imgPath & "\" & origFileName, destImagesPath & newRelativePath & "\" & newFileName, True)
                         End If
                     End If
-                    If ImageExists(conDest, destDocNumber, nextPageNum) = False Then 'store the record(s) we just copied
-                        Dim destImage As New ConversionStorage.Domain.Image With {.DocID = destDocNumber, .FileName = newFileName, .RelativePath = newRelativePath, .PageNumber = nextPageNum}
+                    If ImageExists(conDest, destDocID, nextPageNum) = False Then 'store the record(s) we just copied
+                        Dim destImage As New ConversionStorage.Domain.Image With {.DocID = destDocID, .FileName = newFileName, .RelativePath = newRelativePath, .PageNumber = nextPageNum}
                         Try
                             ConversionStorage.DataController.Images.StoreImage(destImage)
-                            WriteConversionLog(destDocNumber, recNo, String.Empty, String.Empty, String.Empty, "Added Death Image from update utility", "Image Added", "Images", "Found Image")
+                            WriteConversionLog(destDocID, recNo, String.Empty, String.Empty, String.Empty, "Added Death Image from update utility", "Image Added", "Images", "Found Image")
                         Catch ex As Exception
                             Dim oErr As New ConversionStorage.Domain.ConversionLog With {.DocID = destImage.DocID, .DocNumber = destImage.FileName.Substring(0, destImage.FileName.IndexOf("-")), .OriginalValue = String.Empty, .NewValue = String.Empty, .Exception = ex.Message, .InnerException = String.Empty, .Comment = "Exception occurred writing image record from single page tif", .ConversionSection = GlobalMethods.ConversionSections.Images.ToString, .Type = GlobalMethods.EventType.Exception.ToString}
                             ConversionStorage.DataController.ConversionLogProvider.StoreConversionLog(oErr)
@@ -179,7 +179,7 @@ Partial Module BRIRIVO_TalviriaTX
                     End If
                 Next
             Else
-                WriteConversionLog(destDocNumber, recNo, String.Empty, String.Empty, String.Empty, String.Empty, "Image Path Not Found", "Images", "Path Not Found")
+                WriteConversionLog(destDocID, recNo, String.Empty, String.Empty, String.Empty, String.Empty, "Image Path Not Found", "Images", "Path Not Found")
             End If
         Loop
         drSource.Close()
@@ -193,14 +193,14 @@ Partial Module BRIRIVO_TalviriaTX
     ''' </summary>
     Public Sub ConvertBirthAndDeath(ByVal conSrc As Odbc.OdbcConnection, ByVal conDest As SqlClient.SqlConnection)
         Dim cmdSrc As New Odbc.OdbcCommand, cmdDest As New SqlClient.SqlCommand
-        Dim total As Integer = 0, numberOfBirthDeath As Integer = 0
+        Dim currentCount As Integer = 0, numberOfBirthDeath As Integer = 0
         Dim strSQL As String, ds As Odbc.OdbcDataReader, daSource As New Odbc.OdbcDataAdapter
         Dim dtBirthAndDeath As New DataTable
         Dim lstErrors As New List(Of ConversionStorage.Domain.ConversionLog)
 
         cmdSrc.Connection = conSrc
         cmdDest.Connection = conDest
-        total = 0
+        currentCount = 0
         ' Drops rows whose Key value is the literal KEY, such as a header line read as data.
         strSQL = "SELECT * FROM BIRTH.txt WHERE Key <> 'KEY'"
         cmdSrc.CommandText = strSQL
@@ -210,13 +210,13 @@ Partial Module BRIRIVO_TalviriaTX
         ds = cmdSrc.ExecuteReader
         Do While ds.Read
             ' The 1-based position and the row count from Fill are passed on for progress.
-            total += 1
-            ProcessBirthAndDeath(ds, conDest, total, numberOfBirthDeath, "Birth", lstErrors)
+            currentCount += 1
+            ProcessBirthAndDeath(ds, conDest, currentCount, numberOfBirthDeath, "Birth", lstErrors)
         Loop
         ds.Close()
         dtBirthAndDeath.Clear()
         numberOfBirthDeath = 0
-        total = 0
+        currentCount = 0
         ' The error list is emptied so the Death pass starts with no Birth errors.
         lstErrors.Clear()
         strSQL = "SELECT * FROM DEATH.txt WHERE Key <> 'KEY'"
@@ -226,8 +226,8 @@ Partial Module BRIRIVO_TalviriaTX
         numberOfBirthDeath = dtBirthAndDeath.Rows.Count
         ds = cmdSrc.ExecuteReader
         Do While ds.Read
-            total += 1
-            ProcessBirthAndDeath(ds, conDest, total, numberOfBirthDeath, "Death", lstErrors)
+            currentCount += 1
+            ProcessBirthAndDeath(ds, conDest, currentCount, numberOfBirthDeath, "Death", lstErrors)
         Loop
         ds.Close()
         conSrc.Dispose()

@@ -23,6 +23,7 @@ Partial Module BRIRIVO_TalviriaTX
         Dim lastName As String
         Dim fatherName As String
         Dim motherName As String
+        Dim sex As String
         Dim gender As String
         Dim birthDate As Date?
         Dim deathDate As Date?
@@ -211,14 +212,14 @@ Partial Module BRIRIVO_TalviriaTX
                 End If
 
                 If Not String.IsNullOrEmpty(birthSexField) Then
-                    motherName = GlobalMethods.GetDataField(dr, birthSexField)
+                    sex = GlobalMethods.GetDataField(dr, birthSexField)
                     gender = String.Empty
-                    motherName = Cleaner.cleanText(motherName, logs, currentItem)
+                    sex = Cleaner.cleanText(sex, logs, currentItem)
                     ' Only an exact "M" or "F" after cleaning maps to a gender. Any other value,
                     ' including empty, passes an empty string.
-                    If motherName = "M" Then
+                    If sex = "M" Then
                         gender = "male"
-                    ElseIf motherName = "F" Then
+                    ElseIf sex = "F" Then
                         gender = "female"
                     End If
                     BDValidator.setGender(gender)
@@ -439,12 +440,12 @@ Partial Module BRIRIVO_TalviriaTX
                 End If
 
                 If Not String.IsNullOrEmpty(deathSexField) Then
-                    motherName = GlobalMethods.GetDataField(dr, deathSexField)
+                    sex = GlobalMethods.GetDataField(dr, deathSexField)
                     gender = String.Empty
-                    motherName = Cleaner.cleanText(motherName, logs, currentItem)
-                    If motherName = "M" Then
+                    sex = Cleaner.cleanText(sex, logs, currentItem)
+                    If sex = "M" Then
                         gender = "male"
-                    ElseIf motherName = "F" Then
+                    ElseIf sex = "F" Then
                         gender = "female"
                     End If
                     BDValidator.setGender(gender)

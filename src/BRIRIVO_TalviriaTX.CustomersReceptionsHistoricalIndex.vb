@@ -191,7 +191,7 @@ Module BRIRIVO_TalviriaTX
         dr = cmdSrc.ExecuteReader
 
         While dr.Read
-            Dim CNI As GlobalMethods.CityStateZip
+            Dim CSZ As GlobalMethods.CityStateZip
             Dim Doc As New Domain.Document
             Dim DocDate As Nullable(Of Date)
             Dim RecordDate As Nullable(Of Date)
@@ -206,7 +206,7 @@ Module BRIRIVO_TalviriaTX
             Dim sReceivedFrom As String
             Dim sRecordDate As String
             Dim sRecordTime As String
-            Dim sConfidentialName As String
+            Dim sReturnCityStateZip As String
             Dim sReturnCity As String
             Dim sReturnTitle As String
 
@@ -240,33 +240,33 @@ Module BRIRIVO_TalviriaTX
             sReturnTitle = GetDataField(dr, returnToField)
             sReturnTitle = ProcessTextString(sReturnTitle, 50, sDocNumber, DocumentFields.ReturnTo.ToString, logs)
 
-            sConfidentialName = GetDataField(dr, returnCityField)
-            sReturnCity = ProcessTextString(ProcessCSZ(sConfidentialName).City, 50, sDocNumber, DocumentFields.ReturnCity.ToString, logs)
+            sReturnCityStateZip = GetDataField(dr, returnCityField)
+            sReturnCity = ProcessTextString(ProcessCSZ(sReturnCityStateZip).City, 50, sDocNumber, DocumentFields.ReturnCity.ToString, logs)
 
-            CNI = ProcessCSZ(sConfidentialName)
+            CSZ = ProcessCSZ(sReturnCityStateZip)
             ' A state longer than two characters is treated as a full name and replaced by its
             ' abbreviation from the destination.
-            If CNI.State.Length > 2 Then
-                CNI.State = GetStateAbbrev(conDest, CNI.State)
+            If CSZ.State.Length > 2 Then
+                CSZ.State = GetStateAbbrev(conDest, CSZ.State)
             End If
 
             ' Zip codes are cut to 10 characters, the length of "12345-6789". Each cut is logged
             ' with both the original and the shortened value.
-            If CNI.Zip.Length > 10 Then
+            If CSZ.Zip.Length > 10 Then
                 logs.Add(New Domain.ConversionLog With _
                     {.DocID = 0,
                     .DocNumber = sDocNumber,
                     .Comment = "Truncating " & DocumentFields.ReturnZip.ToString,
-                    .OriginalValue = CNI.Zip,
-                    .NewValue = CNI.Zip.Substring(0, 10),
+                    .OriginalValue = CSZ.Zip,
+                    .NewValue = CSZ.Zip.Substring(0, 10),
                     .ConversionSection = ConversionSections.Documents.ToString,
                     .Type = EventType.Truncation.ToString})
-                CNI.Zip = CNI.Zip.Substring(0, 10)
+                CSZ.Zip = CSZ.Zip.Substring(0, 10)
             End If
 
             Doc.ReturnCity = sReturnCity
-            Doc.ReturnState = CNI.State
-            Doc.ReturnZip = CNI.Zip
+            Doc.ReturnState = CSZ.State
+            Doc.ReturnZip = CSZ.Zip
 
             'api call here
             DocID = 0
@@ -311,11 +311,11 @@ Module BRIRIVO_TalviriaTX
         Dim dt As New DataTable
         Dim sSQL As String
         Dim logs As New List(Of Domain.ConversionLog)
-        Dim currCount As Integer
-        Dim totalCount As Integer
+        Dim fileNumber As Integer
+        Dim folderNumber As Integer
 
-        currCount = 0
-        totalCount = 0
+        fileNumber = 0
+        folderNumber = 0
 
         cmdSrc.Connection = conSrc
         cmdDest.Connection = conDest
@@ -338,17 +338,16 @@ Module BRIRIVO_TalviriaTX
             ' Record numbers are split into batches of 1000, each numbered from 1. Record 999 gets
             ' file 1 of 999. Record 1000 resets the counter and becomes file 1 in the next batch.
             ' Record 1001 becomes file 2.
-            If CurrentRec Mod 1000 = 0 Then currCount = 0
+            If CurrentRec Mod 1000 = 0 Then fileNumber = 0
 
-            currCount += 1
+            fileNumber += 1
             ' Folder number is Int((CurrentRec + 1000) / 1000). Records 1 to 999 give folder 1,
             ' records 1000 to 1999 give folder 2, and so on. So folder 000001 holds 999 images and
             ' each later folder holds 1000.
-            totalCount = CInt(Int((CurrentRec + 1000) / 1000))
+            folderNumber = CInt(Int((CurrentRec + 1000) / 1000))
 
-            ' currCount and totalCount go into the file and fld parameters. The record position
-            ' and row count go into currentCount and totalCount.
-            ProcessHistoricalIndex(dr, conDest, cmdDest, CurrentRec, RecCount, currCount, totalCount, logs)
+            ' The record position and row count go into currentCount and totalCount.
+            ProcessHistoricalIndex(dr, conDest, cmdDest, CurrentRec, RecCount, fileNumber, folderNumber, logs)
         End While
 
         dr.Close()

@@ -34,15 +34,15 @@ Partial Module BRIRIVO_TalviriaTX
         Dim gxName As String
         Dim gmName As String
         Dim gtitle As String
-        Dim docID As String = String.Empty
-        Dim dKey As Integer = 0
+        Dim docNumber As String = String.Empty
+        Dim docID As Integer = 0
         Dim iSort As Integer
 
 
         If Not IsDBNull(dr.Item(sDocNumberField)) Then
-            docID = Trim(dr.Item(sDocNumberField))
-            ' If InstNum is null, docID stays empty and dKey stays 0 for every party of this row.
-            dKey = GetKeyId(con, docID)
+            docNumber = Trim(dr.Item(sDocNumberField))
+            ' If InstNum is null, docNumber stays empty and docID stays 0 for every party of this row.
+            docID = GetKeyId(con, docNumber)
         End If
 
         Dim partyParts() As String
@@ -168,9 +168,9 @@ Partial Module BRIRIVO_TalviriaTX
             ' it passes validation.
             iSort = Val(dRow("Sort") & "")
             '---Use ConversionStorage.Party Domain Object here.
-            myGP.setDocNumber(dKey)
+            myGP.setDocID(docID)
             myGP.setPartyType(PartiesValidator.PartyType.Grantor)
-            myGP.setPartyName(fullName, docID, logs)
+            myGP.setPartyName(fullName, docNumber, logs)
             myGP.setSortOrder(iSort)
             gParty = myGP.Validate()
             ' A party that Validate returns as Nothing is left out, but its Sort number is not
@@ -185,7 +185,7 @@ Partial Module BRIRIVO_TalviriaTX
         ' match.
         tmpDS.Clear()
 
-        Call GlobalMethods.UpdateStatus("Converting parties for doc " & docID, curr, ttl, False)
+        Call GlobalMethods.UpdateStatus("Converting parties for doc " & docNumber, curr, ttl, False)
 
 
         If parties.Count > 0 Then
@@ -294,9 +294,9 @@ Partial Module BRIRIVO_TalviriaTX
 
             iSort = Val(dRow("Sort") & "")
             '---Use ConversionStorage.Party Domain Object here.
-            myMP.setDocNumber(dKey)
+            myMP.setDocID(docID)
             myMP.setPartyType(PartiesValidator.PartyType.Grantee)
-            myMP.setPartyName(fullName, docID, logs)
+            myMP.setPartyName(fullName, docNumber, logs)
             myMP.setSortOrder(iSort)
             mparty = myMP.Validate()
             If Not IsNothing(mparty) Then
@@ -306,7 +306,7 @@ Partial Module BRIRIVO_TalviriaTX
 
         tmpDS.Clear()
 
-        Call GlobalMethods.UpdateStatus("Converting parties for doc " & docID, curr, ttl, False)
+        Call GlobalMethods.UpdateStatus("Converting parties for doc " & docNumber, curr, ttl, False)
 
 
         If granteeparties.Count > 0 Then

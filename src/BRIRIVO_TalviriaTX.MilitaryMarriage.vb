@@ -20,7 +20,7 @@ Partial Module BRIRIVO_TalviriaTX
             Dim doc As Document
             Dim recordDate As Date
             Dim docID As Integer
-            Dim docNumber, strNotes, strMilitaryBranch, strRecDate, strDischargeDate, strDOB, strServiceNum, strDischageType, strBook, strPageNum, strVol As String
+            Dim docNumber, strNotes, strMilitaryBranch, strRecDate, strDischargeDate, strDOB, strServiceNum, strDischargeType, strBook, strPageNum, strVol As String
             Dim docInst As DocumentInstrument
             Dim p As Party
             Dim partyList As List(Of Party)
@@ -73,8 +73,8 @@ Partial Module BRIRIVO_TalviriaTX
                 docValidator.setNotes(strNotes, logs, conversionLog)
             End If
             If Not IsDBNull(dr("Discharge Type")) Then
-                strDischageType = Trim(dr("Discharge Type"))
-                strNotes = "Discharge Type: " & strDischageType
+                strDischargeType = Trim(dr("Discharge Type"))
+                strNotes = "Discharge Type: " & strDischargeType
                 docValidator.setNotes(strNotes, logs, conversionLog)
             End If
             strBook = String.Empty
@@ -136,7 +136,7 @@ Partial Module BRIRIVO_TalviriaTX
 
                     granteePV = New PartiesValidator
                     granteePV.setPartyName(granteeName, docNumber, logs)
-                    granteePV.setDocNumber(docID)
+                    granteePV.setDocID(docID)
                     granteePV.setPartyType(PartiesValidator.PartyType.Grantee)
                     granteePV.setSortOrder(1)
                     p = New Party
@@ -309,7 +309,7 @@ Partial Module BRIRIVO_TalviriaTX
                     If Not String.IsNullOrEmpty(grantorName) Then
                         grantorPV = New PartiesValidator
                         grantorPV.setPartyName(grantorName, strDocNumber, logs)
-                        grantorPV.setDocNumber(docID)
+                        grantorPV.setDocID(docID)
                         grantorPV.setPartyType(PartiesValidator.PartyType.Grantor)
                         grantorPV.setSortOrder(1)
                         grantor = New Party
@@ -322,7 +322,7 @@ Partial Module BRIRIVO_TalviriaTX
                     If Not String.IsNullOrEmpty(granteeName) Then
                         granteePV = New PartiesValidator
                         granteePV.setPartyName(granteeName, strDocNumber, logs)
-                        granteePV.setDocNumber(docID)
+                        granteePV.setDocID(docID)
                         granteePV.setPartyType(PartiesValidator.PartyType.Grantee)
                         granteePV.setSortOrder(1)
                         grantee = New Party

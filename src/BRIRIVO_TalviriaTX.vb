@@ -287,7 +287,7 @@ Partial Module BRIRIVO_TalviriaTX
 
         drSourceData = cmdSourceData.ExecuteReader()
         While drSourceData.Read
-            PrecessInstruments(drSourceData, conDest)
+            ProcessInstruments(drSourceData, conDest)
         End While
 
         ' The reader is closed before the command that opened it is disposed.
@@ -301,7 +301,7 @@ Partial Module BRIRIVO_TalviriaTX
     ''' Builds and stores one instrument from the current reader row. Validation logs are kept per
     ''' row and written only when there are any.
     ''' </summary>
-    Private Sub PrecessInstruments(ByVal dr As OdbcDataReader, ByVal conDest As SqlConnection)
+    Private Sub ProcessInstruments(ByVal dr As OdbcDataReader, ByVal conDest As SqlConnection)
         Dim instrument As Domain.Instrument
         Dim conversionLogs As New List(Of Domain.ConversionLog)
         Dim instrName As String

@@ -15,7 +15,7 @@ Public Class PartiesValidator
     ''' <summary>
     ''' Takes the destination document's ID.
     ''' </summary>
-    Public Sub setDocNumber(ByVal DocID As Integer)
+    Public Sub setDocID(ByVal DocID As Integer)
         iDocID = DocID
     End Sub
 
