@@ -9,17 +9,16 @@ Partial Module BRIRIVO_TalviriaTX
         Dim cmdSrc As New OleDb.OleDbCommand, cmdDest As New SqlClient.SqlCommand
         Dim imgPath As String, addSlash As Integer, srcPath As String
         Dim strSQL As String, destImagesPath As String, action As GlobalMethods.CopyOrMoveImage
-        Dim numRecs As Integer, daSource As New OleDb.OleDbDataAdapter
+        Dim daSource As New OleDb.OleDbDataAdapter
         Dim dtBirthAndDeath As New DataTable
-        Dim lstErrors As New List(Of ConversionStorage.Domain.ConversionLog)
 
         cmdSrc.Connection = conSrc
         cmdDest.Connection = conDest
         srcPath = frmMain.txtSrcImages.Text & String.Empty
-        ' Chr(92) is a backslash. One is appended only when the path is non-empty and lacks it, so
-        ' an empty path stays empty and the record folders become relative.
-        addSlash = If(String.IsNullOrEmpty(srcPath) OrElse srcPath.EndsWith(Chr(92)), 0, 1)
-        If addSlash Then srcPath &= Chr(92)
+        ' A backslash is appended only when the path is non-empty and lacks it, so an empty path
+        ' stays empty and the record folders become relative.
+        addSlash = If(String.IsNullOrEmpty(srcPath) OrElse srcPath.EndsWith("\"), 0, 1)
+        If addSlash Then srcPath &= "\"
         ' If neither Move nor CopySkip is selected, CopyOverwrite is used.
         If frmMain.radMove.Checked Then
             action = GlobalMethods.CopyOrMoveImage.Move

@@ -260,7 +260,6 @@ Partial Module BRIRIVO_TalviriaTX
                     BDValidator.setCounty(county, True, logs, currentItem)
                 End If
 
-                bdRecord = New ConversionStorage.Domain.BirthAndDeath
                 ' Validate may return Nothing. In that case no birth record is stored and no
                 ' images are linked.
                 bdRecord = BDValidator.Validate()
@@ -526,7 +525,6 @@ Partial Module BRIRIVO_TalviriaTX
                     End If
                 End If
 
-                bdRecord = New ConversionStorage.Domain.BirthAndDeath
                 ' As with births, a Nothing result stores no death record and links no images.
                 bdRecord = BDValidator.Validate()
 

@@ -512,7 +512,6 @@ Module BRIRIVO_TalviriaTX
             hiiv.setFileName(sTgtFile)
             hiiv.setRelativePath(sRelativePath)
             hiiv.setPageNumber(iPage)
-            hii = New Domain.HistoricalIndexImage
             hii = hiiv.Validate
             HistoricalIndexImages.StoreHistoricalIndexImage(hii)
 

@@ -24,7 +24,6 @@ Partial Module BRIRIVO_TalviriaTX
             Dim docInst As DocumentInstrument
             Dim p As Party
             Dim partyList As List(Of Party)
-            Dim grantee As Party
             Dim granteeName, granteeFN, granteeLN, granteeMN As String
             Dim granteePV As PartiesValidator
             docNumber = String.Empty
@@ -93,14 +92,12 @@ Partial Module BRIRIVO_TalviriaTX
                 docValidator.setPage(strPageNum, docNumber, logs)
             End If
 
-            doc = New Document
             doc = docValidator.Validate(logs)
 
             If InsertDocRecord(con, doc) > 0 Then
                 ' Instrument, event log and parties all key on the ID returned right after this
                 ' insert, so nothing may insert a document between these two calls.
                 docID = GetNewRecordID(con, "Documents")
-                docInst = New DocumentInstrument
                 docInst = docValidator.ValidateDocInstrument(docID)
                 DocumentInstruments.StoreDocumentInstrument(docInst)
 
@@ -110,12 +107,10 @@ Partial Module BRIRIVO_TalviriaTX
                 'Add US Government as Grantor
                 p = New Party With {.DocumentID = docID,
                                     .PartyName = "UNITED STATES GOVERNMENT",
-                                    .PartyType = 1,
+                                    .PartyType = PartiesValidator.PartyType.Grantor,
                                     .SortOrder = 1}
-                grantee = p
-                partyList.Add(grantee)
+                partyList.Add(p)
 
-                p = New Party
                 granteeLN = String.Empty : granteeFN = String.Empty : granteeMN = String.Empty : granteeName = String.Empty
                 'Get the grantee name.
                 If Not IsDBNull(dr("Last Name")) Then
@@ -139,7 +134,6 @@ Partial Module BRIRIVO_TalviriaTX
                     granteePV.setDocID(docID)
                     granteePV.setPartyType(PartiesValidator.PartyType.Grantee)
                     granteePV.setSortOrder(1)
-                    p = New Party
                     p = granteePV.Validate
                     partyList.Add(p)
                     ' Parties are stored only inside the grantee check. When the name is blank,
@@ -281,7 +275,6 @@ Partial Module BRIRIVO_TalviriaTX
                 docValidator.setPage(strPageNum, strDocNumber, logs)
             End If
 
-            doc = New Document
             doc = docValidator.Validate(logs)
 
             ' When Validate gives Nothing, the row gets no document, instrument, event log or
@@ -289,7 +282,6 @@ Partial Module BRIRIVO_TalviriaTX
             If Not IsNothing(doc) Then
                 If InsertDocRecord(con, doc) > 0 Then
                     docID = GetNewRecordID(con, "Documents")
-                    docInst = New DocumentInstrument
                     docInst = docValidator.ValidateDocInstrument(docID)
                     DocumentInstruments.StoreDocumentInstrument(docInst)
 
@@ -312,7 +304,6 @@ Partial Module BRIRIVO_TalviriaTX
                         grantorPV.setDocID(docID)
                         grantorPV.setPartyType(PartiesValidator.PartyType.Grantor)
                         grantorPV.setSortOrder(1)
-                        grantor = New Party
                         grantor = grantorPV.Validate
                         If Not IsNothing(grantor) Then
                             partyList.Add(grantor)
@@ -325,7 +316,6 @@ Partial Module BRIRIVO_TalviriaTX
                         granteePV.setDocID(docID)
                         granteePV.setPartyType(PartiesValidator.PartyType.Grantee)
                         granteePV.setSortOrder(1)
-                        grantee = New Party
                         grantee = granteePV.Validate
                         If Not IsNothing(grantee) Then
                             partyList.Add(grantee)

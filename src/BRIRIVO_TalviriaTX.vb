@@ -575,7 +575,6 @@ Partial Module BRIRIVO_TalviriaTX
                     ' id set above; only the notes change from one piece to the next.
                     For Each note In Notes
                         validator.setNotes(note)
-                        legal = New Domain.Legal
                         legal = validator.Validate
                         ' Validate can return Nothing; such a piece adds no legal, and the other
                         ' pieces are not affected.

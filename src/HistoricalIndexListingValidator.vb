@@ -26,7 +26,6 @@ Public Class HistoricalIndexListingValidator
     End Sub
 
     Public Function Validate() As ConversionStorage.Domain.HistoricalIndexListing
-        Dim returnHistoricalIndexListing = New ConversionStorage.Domain.HistoricalIndexListing With {.Name = sName, .ParentID = iParentId, .Restricted = bRestricted}
-        Return returnHistoricalIndexListing
+        Return New ConversionStorage.Domain.HistoricalIndexListing With {.Name = sName, .ParentID = iParentId, .Restricted = bRestricted}
     End Function
 End Class
